@@ -45,6 +45,7 @@ Inherits System.Windows.Forms.Form
     'DOSMachine
     '
     Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
+    Me.AutoScale = False
     Me.ClientSize = New System.Drawing.Size(656, 494)
     Me.Controls.Add(Me.picScreen)
     Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog

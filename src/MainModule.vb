@@ -360,11 +360,11 @@ NextRace:
     Private Sub PrintStatus(ByVal screen As DOSScreen, ByVal car0 As GPNET.Car, ByVal nrow As Integer)
         ' nrow counts 16-pixel rows up from the bottom. For example, -2 is Height - 32 and -1 is
         ' Height - 16. Laps, speed and angle start at x = 0, 312 and 472.
-        screen.SetLocateHiPrec((DOSMachine.Screen.Height) + nrow * 16, 0)
+        screen.SetLocateHiPrec((screen.Height) + nrow * 16, 0)
         screen.Print("Giri: " & car0.GiriCompiuti, True)
-        screen.SetLocateHiPrec((DOSMachine.Screen.Height) + nrow * 16, 312)
+        screen.SetLocateHiPrec((screen.Height) + nrow * 16, 312)
         screen.Print("Vel.: " & car0.Velocity, True)
-        screen.SetLocateHiPrec((DOSMachine.Screen.Height) + nrow * 16, 472)
+        screen.SetLocateHiPrec((screen.Height) + nrow * 16, 472)
         screen.Print("Ang.: " & car0.Angle, True)
     End Sub
 
