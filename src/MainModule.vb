@@ -338,6 +338,8 @@ Module MainModule
                     ' ESC here leaves the circuit loop and ends the season.
                     If DOSMachine.Keyboard.IsPressed(DOSKeyboard.ScanCode.KEYESC) Then Exit For
                 Loop Until DOSMachine.Keyboard.IsPressed(DOSKeyboard.ScanCode.KEYENTER) Or Not DOSMachine.Visible
+                ' The ENTER still held is cleared, so it does not also start the next race at once.
+                DOSMachine.Keyboard.ResetKey(DOSKeyboard.ScanCode.KEYENTER)
             End If
 NextRace:
             DOSMachine.Timer.Stop()
