@@ -90,14 +90,14 @@ Friend Class DOSKeyboard
         lastKeyAscii = e.KeyChar
     End Sub
     Private Sub frmKeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles frmKeyboard.KeyDown
-        If Not keyCodeLock(e.KeyValue) Then
-            keyCodeArray(e.KeyValue) = True
-            keyCodeLock(e.KeyValue) = True
+        If Not keyCodeLock(CInt(e.KeyCode)) Then
+            keyCodeArray(CInt(e.KeyCode)) = True
+            keyCodeLock(CInt(e.KeyCode)) = True
         End If
     End Sub
     Private Sub frmKeyUp(ByVal sender As Object, ByVal e As KeyEventArgs) Handles frmKeyboard.KeyUp
-        keyCodeArray(e.KeyValue) = False
-        keyCodeLock(e.KeyValue) = False
+        keyCodeArray(CInt(e.KeyCode)) = False
+        keyCodeLock(CInt(e.KeyCode)) = False
     End Sub
 
 End Class

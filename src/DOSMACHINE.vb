@@ -38,8 +38,10 @@ Inherits System.Windows.Forms.Form
   Public Timer As DOSTimer
 
   Private Sub DOSMachine_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
-    ' Stops the ticks once the window closes.
+    ' Stops the ticks once the window closes, and ends the race so that the LostFocus the closing
+    ' window raises does not pause it.
     Timer.Stop()
+    RUNNING = False
   End Sub
 
   Private Sub DOSMachine_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.LostFocus

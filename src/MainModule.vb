@@ -434,9 +434,10 @@ NextRace:
         DOS.Screen.BigMessage("Game paused. Press SPACE to resume.", DOSScreen.DOSColor.RED)
         ' Pause waits for SPACE to be released, then pressed, then for InKey to stop returning it.
         ' Otherwise the resuming press would pause the game again on the next frame. DoEvents
-        ' keeps the window responsive while the timer is not used.
+        ' keeps the window responsive while the timer is not used. Closing the window ends the wait
+        ' for SPACE, as it ends the game's other waits.
         Do : Application.DoEvents() : System.Threading.Thread.Sleep(10) : Loop While DOS.Keyboard.IsPressed(DOSKeyboard.ScanCode.KEYSPACE)
-        Do : Application.DoEvents() : System.Threading.Thread.Sleep(10) : Loop While Not DOS.Keyboard.IsPressed(DOSKeyboard.ScanCode.KEYSPACE)
+        Do : Application.DoEvents() : System.Threading.Thread.Sleep(10) : Loop While Not DOS.Keyboard.IsPressed(DOSKeyboard.ScanCode.KEYSPACE) And DOS.Visible
         Do : Application.DoEvents() : System.Threading.Thread.Sleep(10) : Loop While DOS.Keyboard.InKey() = " "c
         DrawCircuit()
     End Sub

@@ -79,6 +79,33 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub ClosingTheWindowEndsARunningOrPausedRace()
+        Dim rescued As Boolean
+        Using m = TestMachine.Machine(), closer As New Timer()
+            DrawCircuit("GPNET.01Varignano.wmf")
+            ' Should the pause outlive the window, whose key events are gone, SPACE is marked as
+            ' pressed from another thread after 3 s.
+            Dim pressedKeys = CType(GetType(DOSKeyboard).GetField("keyCodeArray", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(m.Keyboard), Boolean())
+            Using rescue As New Threading.Timer(Sub(state)
+                                                    rescued = True
+                                                    pressedKeys(DOSKeyboard.ScanCode.KEYSPACE) = True
+                                                End Sub, Nothing, 3000, Threading.Timeout.Infinite)
+                closer.Interval = 100
+                AddHandler closer.Tick, Sub()
+                                            closer.Stop()
+                                            m.Close()
+                                        End Sub
+                closer.Start()
+                m.Focus()
+                RUNNING = True
+                PauseGame(m)
+                RUNNING = False
+            End Using
+        End Using
+        Assert.False(rescued)
+    End Sub
+
+    <Fact>
     Public Sub PodiumRanksByLapsThenTimeAndFindsEveryImage()
         Using m = TestMachine.Machine()
             Dim early = TestMachine.NewCar(), late = TestMachine.NewCar(), noLap = TestMachine.NewCar()

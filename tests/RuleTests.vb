@@ -86,7 +86,8 @@ Public Class RuleTests
     Public Sub HeldKeyRegistersOnceUntilReleased()
         Using m = TestMachine.Machine()
             Dim up As Integer = DOSKeyboard.ScanCode.KEYUP
-            m.Press(Keys.Up)
+            ' A modifier held with the key does not change its code.
+            m.Press(Keys.Up Or Keys.Shift)
             Assert.True(m.Keyboard.IsPressed(up))
             m.Keyboard.ResetKey(up)
             m.Press(Keys.Up)
