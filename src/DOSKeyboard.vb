@@ -90,6 +90,7 @@ Friend Class DOSKeyboard
         lastKeyAscii = e.KeyChar
     End Sub
     Private Sub frmKeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles frmKeyboard.KeyDown
+        ' KeyCode drops the modifier bits, which Mono's KeyValue keeps (Shift+Up would be 65574).
         If Not keyCodeLock(CInt(e.KeyCode)) Then
             keyCodeArray(CInt(e.KeyCode)) = True
             keyCodeLock(CInt(e.KeyCode)) = True
