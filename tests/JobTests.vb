@@ -38,8 +38,7 @@ Public Class JobTests
             Next
             Assert.Equal(1, robot.GiriCompiuti)
 
-            Dim human = TestMachine.NewCar()
-            human.SetHuman("Ceccot", DOSKeyboard.ScanCode.KEYUP, DOSKeyboard.ScanCode.KEYDOWN, DOSKeyboard.ScanCode.KEYLEFT, DOSKeyboard.ScanCode.KEYRIGHT)
+            Dim human = TestMachine.NewHuman()
             human.PrepareStart(0)
             Dim startY As Integer = human.PosY
             m.Press(Keys.Up)
@@ -108,9 +107,8 @@ Public Class JobTests
     <Fact>
     Public Sub PodiumRanksByLapsThenTimeAndFindsEveryImage()
         Using m = TestMachine.Machine()
-            Dim early = TestMachine.NewCar(), late = TestMachine.NewCar(), noLap = TestMachine.NewCar()
+            Dim early = TestMachine.NewHuman(), late = TestMachine.NewHuman(), noLap = TestMachine.NewHuman()
             For Each c In {early, late, noLap}
-                c.SetHuman("x", DOSKeyboard.ScanCode.KEYUP, DOSKeyboard.ScanCode.KEYDOWN, DOSKeyboard.ScanCode.KEYLEFT, DOSKeyboard.ScanCode.KEYRIGHT)
                 c.Place(44, 300, 90, 20)
             Next
             late.Move(False, False, False, False, 7)

@@ -1,14 +1,8 @@
 Public Class RuleTests
-    Private Shared Function Human() As Car
-        Dim c = TestMachine.NewCar()
-        c.SetHuman("Ceccot", DOSKeyboard.ScanCode.KEYUP, DOSKeyboard.ScanCode.KEYDOWN, DOSKeyboard.ScanCode.KEYLEFT, DOSKeyboard.ScanCode.KEYRIGHT)
-        Return c
-    End Function
-
     <Fact>
     Public Sub PlaceStepsDegreesAndKeepsWhatIsLeftOut()
         Using m = TestMachine.Machine()
-            Dim c = Human()
+            Dim c = TestMachine.NewHuman()
             c.Place(100, 100, 90, 10)
             Assert.Equal(90, c.Angle)
             c.Place(-1, -1, 100, -1)
@@ -26,7 +20,7 @@ Public Class RuleTests
     <Fact>
     Public Sub MoveCountsLapsTurnsRobotsAndStopsAtEdgesAndWalls()
         Using m = TestMachine.Machine()
-            Dim inside = Human(), outside = Human(), down = Human(), robot = TestMachine.NewCar()
+            Dim inside = TestMachine.NewHuman(), outside = TestMachine.NewHuman(), down = TestMachine.NewHuman(), robot = TestMachine.NewCar()
             inside.Place(44, 300, 90, 20)
             outside.Place(200, 300, 90, 20)
             down.Place(44, 300, 270, 20)
@@ -43,14 +37,14 @@ Public Class RuleTests
             ' The image stays put, so the nose is now at its other end.
             Assert.Equal(y - robot.Height, robot.PosY)
 
-            Dim edge = Human()
+            Dim edge = TestMachine.NewHuman()
             edge.Place(12, 100, 180, 20)
             edge.Move(False, False, False, False, 1)
             Assert.Equal(0, edge.Velocity)
             Assert.Equal(0, edge.PosX)
 
             m.Screen.BoxFilled(300, 0, 20, 480, DOSScreen.DOSColor.DARKGRAY)
-            Dim fast = Human(), slow = Human()
+            Dim fast = TestMachine.NewHuman(), slow = TestMachine.NewHuman()
             fast.Place(290, 100, 0, 10)
             slow.Place(295, 200, 0, 5)
             fast.Move(False, False, False, False, 1)
@@ -65,7 +59,7 @@ Public Class RuleTests
     <Fact>
     Public Sub HitNeedsTwoSharedPixelsOnEachAxis()
         Using m = TestMachine.Machine()
-            Dim a = Human(), b = Human()
+            Dim a = TestMachine.NewHuman(), b = TestMachine.NewHuman()
             ' At 0 degrees the image's top left corner is 16 left of and 8 above the nose.
             a.Place(16, 8, 0)
             b.Place(30, 8, 0)

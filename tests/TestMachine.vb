@@ -25,6 +25,12 @@ Friend Class TestMachine
         Return New Car("GPNET.CARB.BMP", DOSScreen.DOSColor.RED)
     End Function
 
+    Public Shared Function NewHuman() As Car
+        Dim c = NewCar()
+        c.SetHuman("Ceccot", DOSKeyboard.ScanCode.KEYUP, DOSKeyboard.ScanCode.KEYDOWN, DOSKeyboard.ScanCode.KEYLEFT, DOSKeyboard.ScanCode.KEYRIGHT)
+        Return c
+    End Function
+
     Public Sub Press(ByVal key As Keys)
         OnKeyDown(New KeyEventArgs(key))
     End Sub
