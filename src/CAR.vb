@@ -62,6 +62,7 @@ Implements IDisposable
     Dim bmp As New Bitmap(mystream)
     InitFromBmp(bmp, colr)
     bmp.Dispose()
+    mystream.Dispose()
   End Sub
 
   ''' <summary>
@@ -509,8 +510,8 @@ Implements IDisposable
       ang(idx) = startfrom
     Next idx
     dir = 0
-    ' Straight wins ties with left; right must match straight and beat left.
-    If (ang(0) >= ang(1) And ang(0) > ang(1)) Then
+    ' Left must beat straight and match right; right must match straight and beat left.
+    If (ang(0) >= ang(2) And ang(0) > ang(1)) Then
       dir = -1
       dist = ang(0)
     ElseIf (ang(2) >= ang(1) And ang(2) > ang(0)) Then

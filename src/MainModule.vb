@@ -325,6 +325,7 @@ Module MainModule
                     namepodio = arrivals(iCar0).DriverName.Substring(0, 3).ToUpper()
                     carmetapo = New Bitmap(GetType(MainModule), namepodio + ".BMP")
                     DOSMachine.Screen.PutImage(ypodio, zpodio, carmetapo)
+                    carmetapo.Dispose()
                 Next
                 DOSMachine.Screen.BigMessage("Press ESC to exit, ENTER to continue", DOSScreen.DOSColor.RED)
                 DOSMachine.Screen.Update()
@@ -387,6 +388,7 @@ NextRace:
         dos.Screen.PutImage(80, 280, carsem3)
         dos.Screen.Update()
         dos.Timer.AwaitSeconds(1.0R)
+        carsem1.Dispose() : carsem2.Dispose() : carsem3.Dispose()
     End Sub
 
 
@@ -397,6 +399,7 @@ NextRace:
         If flagwind Then cname = "BAND0.BMP" Else cname = "BAND1.BMP"
         carbandiera = New Bitmap(GetType(MainModule), cname)
         dos.Screen.PutImage(80, 280, carbandiera)
+        carbandiera.Dispose()
     End Sub
 
 
@@ -422,6 +425,7 @@ NextRace:
             Dim gr As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(CircuitoBitmap)
             gr.DrawImage(circuitMetafile, 0, 0, CircuitoBitmap.Width, CircuitoBitmap.Height)
             circuitMetafile.Dispose()
+            circuitStream.Dispose()
             gr.Dispose()
             circuitNameDrawn = circuitName
         End If
