@@ -21,16 +21,16 @@ Implements IDisposable
   Public Shared XMaxTrag As Integer
   Public Shared YTrag As Integer
   Public Shared RoadDOSColor As DOSScreen.DOSColor
-  Private Shared preloadSin(47) As Double
-  Private Shared preloadCos(47) As Double
+  Private Shared preloadSin(NUMANGLES - 1) As Double
+  Private Shared preloadCos(NUMANGLES - 1) As Double
   ''' <summary>
   ''' Index i stands for i*7.5 degrees. Values within 1e-6 of 0, 1 or -1 are snapped, so moves along
   ''' an axis add no drift: cos at index 12 is exactly 0.
   ''' </summary>
   Shared Sub New()
     Dim angle As Double
-    For idx As Integer = 0 To 47
-      angle = idx * 2 * Math.PI / 48
+    For idx As Integer = 0 To NUMANGLES - 1
+      angle = idx * 2 * Math.PI / NUMANGLES
       preloadSin(idx) = Math.Sin(angle)
       preloadCos(idx) = Math.Cos(angle)
       If Math.Abs(preloadSin(idx)) < 0.000001 Then
@@ -86,10 +86,10 @@ Implements IDisposable
     Dim px, py As Integer
     Dim newpx, newpy As Double
     Dim tmppixel As Color
-    For aidx As Integer = 0 To 47
+    For aidx As Integer = 0 To NUMANGLES - 1
       ' Rotating back by aidx steps makes image aidx face index aidx; image 0 stays unrotated.
-      newang = 48 - aidx
-      If newang = 48 Then
+      newang = NUMANGLES - aidx
+      If newang = NUMANGLES Then
         newang = 0
       End If
       sinval = preloadSin(newang)
@@ -124,7 +124,7 @@ Implements IDisposable
   End Sub
 
   ' Immagini rappresentanti le macchine
-  Private ImageArray(47) As Bitmap
+  Private ImageArray(NUMANGLES - 1) As Bitmap
 
   ' Distrugge bitmaps contenute in ImageArray
   ' Liberando quindi memoria non gestita
