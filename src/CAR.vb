@@ -81,8 +81,8 @@ Implements IDisposable
     bmp.MakeTransparent(BackScreen.BackColor)
     Dim sinval, cosval, newwidth, newheight As Double
     ' For even sizes the centre sits between pixels: width 16 gives 7.5.
-    Dim w2 As Double = CType(bmp.Width, Double) / 2 - 0.5
-    Dim h2 As Double = CType(bmp.Height, Double) / 2 - 0.5
+    Dim w2 As Double = bmp.Width / 2 - 0.5
+    Dim h2 As Double = bmp.Height / 2 - 0.5
     Dim px, py As Integer
     Dim newpx, newpy As Double
     Dim tmppixel As Color
@@ -97,8 +97,8 @@ Implements IDisposable
       ImageArray(aidx) = CType(bmp.Clone(), Bitmap)
       For x As Integer = 0 To bmp.Width - 1
         For y As Integer = 0 To bmp.Height - 1
-          newwidth = CType(x, Double) - w2
-          newheight = CType(y, Double) - h2
+          newwidth = x - w2
+          newheight = y - h2
           newpx = newwidth * cosval - newheight * sinval
           newpy = newwidth * sinval + newheight * cosval
           px = CType(newpx + w2, Integer)
@@ -245,10 +245,10 @@ Implements IDisposable
   Public Sub DoMove(ByVal dosm As DOSMachine, ByVal nTick As Integer)
     If IsHuman Then
       Dim acc, brk, lftkey, rgtkey As Boolean
-      acc = dosm.Keyboard.IsPressed(CType(GasKey, Integer))
-      brk = dosm.Keyboard.IsPressed(CType(BrakeKey, Integer))
-      lftkey = dosm.Keyboard.IsPressed(CType(LeftKey, Integer))
-      rgtkey = dosm.Keyboard.IsPressed(CType(RightKey, Integer))
+      acc = dosm.Keyboard.IsPressed(GasKey)
+      brk = dosm.Keyboard.IsPressed(BrakeKey)
+      lftkey = dosm.Keyboard.IsPressed(LeftKey)
+      rgtkey = dosm.Keyboard.IsPressed(RightKey)
       Move(acc, brk, lftkey, rgtkey, nTick)
     Else
       AutomaticMove(MyAcuita, MyPrudenza, MyMaxVel, nTick)

@@ -91,14 +91,14 @@ Friend Class DOSKeyboard
     End Sub
     Private Sub frmKeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles frmKeyboard.KeyDown
         ' KeyCode drops the modifier bits, which Mono's KeyValue keeps (Shift+Up would be 65574).
-        If Not keyCodeLock(CInt(e.KeyCode)) Then
-            keyCodeArray(CInt(e.KeyCode)) = True
-            keyCodeLock(CInt(e.KeyCode)) = True
+        If Not keyCodeLock(e.KeyCode) Then
+            keyCodeArray(e.KeyCode) = True
+            keyCodeLock(e.KeyCode) = True
         End If
     End Sub
     Private Sub frmKeyUp(ByVal sender As Object, ByVal e As KeyEventArgs) Handles frmKeyboard.KeyUp
-        keyCodeArray(CInt(e.KeyCode)) = False
-        keyCodeLock(CInt(e.KeyCode)) = False
+        keyCodeArray(e.KeyCode) = False
+        keyCodeLock(e.KeyCode) = False
     End Sub
 
 End Class
