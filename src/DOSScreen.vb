@@ -273,14 +273,13 @@ Friend Class DOSScreen
         Dim fnt As New Font(FontFamily.GenericMonospace, pt)
         Dim brs As New SolidBrush(CWinColor(col))
         Dim O_H, O_V As Integer
-        ' O_H is the vertical offset, assuming text height of 2*pt. O_V is the horizontal offset,
+        ' O_V is the vertical offset, assuming text height of 2*pt. O_H is the horizontal offset,
         ' estimating each character at pt*8/10 pixels wide. Example: 10 characters gives
         ' 20*10*8\10 = 160, so a 640-wide screen gives (640-160)\2 = 240.
-        O_H = (Me.Height - (pt * 2)) \ 2
-        O_V = (Me.Width - (pt * msg.Length * WTXT \ HTXT)) \ 2
+        O_V = (Me.Height - (pt * 2)) \ 2
+        O_H = (Me.Width - (pt * msg.Length * WTXT \ HTXT)) \ 2
 
-        ' O_V is passed as x and O_H as y.
-        grpScreen.DrawString(msg, fnt, brs, O_V, O_H)
+        grpScreen.DrawString(msg, fnt, brs, O_H, O_V)
         Update()
         fnt.Dispose()
         brs.Dispose()
