@@ -311,20 +311,20 @@ Module MainModule
             ' and PrintStatus rely on.
             Array.Copy(drivers, arrivals, MAXDRIVERINDEX + 1)
             Array.Sort(arrivals, AddressOf carArrivalsComparer)
-            Dim ypodio, zpodio As Integer
+            Dim xpodio, ypodio As Integer
             Dim namepodio As String
             Dim carmetapo As Bitmap
             If circuitcompleted Then
                 ' Shows up to three finishers, fewer if there are fewer cars. Places 0, 1 and 2
                 ' are drawn at (50,150), (200,200) and (350,250).
                 For iCar0 = 0 To Math.Min(2, MAXDRIVERINDEX)
-                    ypodio = 50 + 150 * (iCar0)
-                    zpodio = 150 + 50 * (iCar0)
+                    xpodio = 50 + 150 * (iCar0)
+                    ypodio = 150 + 50 * (iCar0)
                     ' The podium image is a resource named after the first three letters of the
                     ' driver's name, so every name needs at least three characters.
                     namepodio = arrivals(iCar0).DriverName.Substring(0, 3).ToUpper()
                     carmetapo = New Bitmap(GetType(MainModule), namepodio + ".BMP")
-                    DOSMachine.Screen.PutImage(ypodio, zpodio, carmetapo)
+                    DOSMachine.Screen.PutImage(xpodio, ypodio, carmetapo)
                     carmetapo.Dispose()
                 Next
                 DOSMachine.Screen.BigMessage("Press ESC to exit, ENTER to continue", DOSScreen.DOSColor.RED)
