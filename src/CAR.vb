@@ -444,8 +444,8 @@ Implements IDisposable
     ' accelerating.
     Dim dir As Integer
     Dim pru As Integer
-    Dim gettit As Boolean
-    Dim gettitdx As Boolean
+    Dim turnleft As Boolean
+    Dim turnright As Boolean
     Dim ang(2) As Integer
     Dim ipotx, ipoty As Integer
     Dim d As Integer
@@ -580,12 +580,12 @@ Implements IDisposable
         End If
       Next sizet
     End If
-    gettitdx = False
-    gettit = False
+    turnright = False
+    turnleft = False
     If dir = +1 Then
-      gettitdx = True
+      turnright = True
     ElseIf dir = -1 Then
-      gettit = True
+      turnleft = True
     End If
     accelx = False
     Dim frn As Boolean : frn = False
@@ -600,7 +600,7 @@ Implements IDisposable
       BackScreen.Update()
       System.Diagnostics.Debugger.Break()
     End If
-    Move(accelx, frn, gettit, gettitdx, nTick)
+    Move(accelx, frn, turnleft, turnright, nTick)
     ' A robot stopped after going faster than 8 lowers its own cap by 2. PrepareStart restores the
     ' cap and Relax sets it to 12.
     If Velocity = 0 And myvel > 8 Then
