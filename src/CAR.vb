@@ -79,7 +79,7 @@ Implements IDisposable
     End If
     Dim newang As Integer
     bmp.MakeTransparent(BackScreen.BackColor)
-    Dim sinval, cosval, newwidth, newheight As Double
+    Dim sinval, cosval, relx, rely As Double
     ' For even sizes the centre sits between pixels: width 16 gives 7.5.
     Dim w2 As Double = bmp.Width / 2 - 0.5
     Dim h2 As Double = bmp.Height / 2 - 0.5
@@ -97,10 +97,10 @@ Implements IDisposable
       ImageArray(aidx) = CType(bmp.Clone(), Bitmap)
       For x As Integer = 0 To bmp.Width - 1
         For y As Integer = 0 To bmp.Height - 1
-          newwidth = x - w2
-          newheight = y - h2
-          newpx = newwidth * cosval - newheight * sinval
-          newpy = newwidth * sinval + newheight * cosval
+          relx = x - w2
+          rely = y - h2
+          newpx = relx * cosval - rely * sinval
+          newpy = relx * sinval + rely * cosval
           px = CType(newpx + w2, Integer)
           py = CType(newpy + h2, Integer)
           If 0 <= px AndAlso px < bmp.Width AndAlso 0 <= py AndAlso py < bmp.Height Then
