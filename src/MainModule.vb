@@ -215,22 +215,22 @@ Module MainModule
             RUNNING = True
             Dim FlagWind, circuitcompleted As Boolean
             Dim TimeEndRace As DateTime
-            Dim scrolled As Integer
+            Dim nTick As Integer
 
             '  Ciclo principale GARA --------------------------------------------------------------------------------------
 
             Dim iCar, newAngle, newSpeed As Integer
             circuitcompleted = False
-            scrolled = 0
+            nTick = 0
             Do
-                scrolled += 1
+                nTick += 1
                 For N = 0 To MAXDRIVERINDEX
                     ' The lap count is read before the move so a lap completed this frame can be
                     ' detected. The first car to reach 7 laps sets circuitcompleted and starts the
                     ' end-of-race clock. After that, any car finishing its current lap counts as
                     ' arrived, whatever its lap count.
                     Dim giricompiuti As Integer = drivers(N).GiriCompiuti
-                    drivers(N).DoMove(DOSMachine, scrolled)
+                    drivers(N).DoMove(DOSMachine, nTick)
                     If giricompiuti < drivers(N).GiriCompiuti Then
                         If drivers(N).GiriCompiuti = 7 OrElse circuitcompleted Then
                             drivers(N).IsArrived = True
